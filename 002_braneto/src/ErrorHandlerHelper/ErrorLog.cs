@@ -1,0 +1,30 @@
+using System;
+using System.IO;
+
+namespace braneto.ErrorHandlerHelper
+{
+    /// <summary>
+    /// Appends one line per message to a text file at the given path.
+    /// </summary>
+    public class ErrorLog
+    {
+        string sLogFormat;
+        string sErrorTime;
+
+        public ErrorLog()
+        {
+            // The timestamp is fixed when the object is created, so every line written by one
+            // instance carries the same time.
+            sLogFormat = DateTime.Now.ToShortDateString().ToString() + " " + DateTime.Now.ToLongTimeString().ToString() + " ==> ";
+        }
+
+        public void LogWriter(string sPathName, string sErrMsg)
+        {
+            // Passing true appends to the file, creating it if absent.
+            StreamWriter sw = new StreamWriter(sPathName, true);
+            sw.WriteLine(sLogFormat + sErrMsg);
+            sw.Flush();
+            sw.Close();
+        }
+    }
+}
