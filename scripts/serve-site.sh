@@ -7,6 +7,7 @@ site=$(cd "$1" && pwd)
 port=$2
 fcgi_port=${3:-$((port + 1))}
 run=$(mktemp -d)
+chmod 755 "$run"
 cat > "$run/nginx.conf" <<CONF
 daemon off;
 pid $run/nginx.pid;

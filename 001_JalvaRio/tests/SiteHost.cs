@@ -36,6 +36,7 @@ namespace JalvaRio.Tests
       for (int i = 0; i < 120; i++)
       {
         try { Get("Default.aspx"); return; }
+        catch (WebException ex) when (ex.Response != null) { return; }
         catch (WebException) { Thread.Sleep(500); }
       }
       throw new TimeoutException("the site did not start");

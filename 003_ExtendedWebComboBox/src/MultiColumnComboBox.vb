@@ -9,6 +9,8 @@ Imports System.Collections
 Imports System.Drawing
 Imports System.Drawing.Design
 
+<Assembly: WebResource("ExtendedWebComboBox.MultiColumnComboBox.js", "text/javascript")>
+
 ''' <summary>
 ''' ParseChildren(True) makes nested markup set the Columns and ControlsToHide properties rather
 ''' than create child controls.
@@ -331,6 +333,13 @@ Public Property TextBoxCSS() As String
         CreateChildControls()
 
     End Sub
+    ''' <summary>
+    ''' Every page that holds the control loads its client script.
+    ''' </summary>
+    Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
+        MyBase.OnPreRender(e)
+        Page.ClientScript.RegisterClientScriptResource(GetType(MultiColumnComboBox), "ExtendedWebComboBox.MultiColumnComboBox.js")
+    End Sub
 #Region "Create Child Controls"
     Protected Overloads Overrides Sub CreateChildControls()
         Dim iterator As IEnumerator
@@ -341,7 +350,7 @@ Public Property TextBoxCSS() As String
         ' showIntellisense.
         Dim lbKeyToShow As Integer = -1
         Dim KeyFound As Boolean = False
-        Dim list As IListSource = DataSource
+        Dim list As Object = DataSource
         Controls.Clear()
         txtData = New TextBox
         With txtData
@@ -418,18 +427,21 @@ Public Property TextBoxCSS() As String
             End If
         End With
        
+        ' The text box joins the tree before the grid is bound, so the ClientID that
+        ' dgSearch_ItemDataBound reads is the one it renders with.
+        Controls.Add(txtData)
         'Databind the inner datagrid with the data source
         If Not (list Is Nothing) Then
             If Not (TypeOf (list) Is IListSource) Then
                 Throw New Exception("Only DataSet and DataTable are the allowed for data source property")
             End If
             ' The rows of the data source are exposed through IListSource.GetList.
-            iterator = CType(list.GetList, System.Collections.IEnumerable).GetEnumerator
+            iterator = CType(CType(list, IListSource).GetList, System.Collections.IEnumerable).GetEnumerator
             Dim iterator2 As IEnumerator = Columns.GetEnumerator
 
             While iterator2.MoveNext
                 ' i counts the key columns added so far.
-                If (i > 1) Then
+                If (i > 0 AndAlso CType(iterator2.Current, Column).KeyColumn) Then
                     Throw New Exception("Only one key column is allowed")
                 Else
                     If Not (KeyFound) Then
@@ -470,7 +482,6 @@ Public Property TextBoxCSS() As String
         End If
         ' The children join the tree before the scripts below read ClientID. The client ids then
         ' carry this naming container's prefix, so they match the rendered elements.
-        Controls.Add(txtData)
         Controls.Add(btnDownArrow)
         ' The validator exists only when ValidatorEnabled is True. This check must match the one
         ' in CreateChildControls and RenderContents, otherwise rfData is Nothing.
@@ -569,7 +580,7 @@ Public Property TextBoxCSS() As String
             e.Item.Attributes.Add("onmouseover", "this.style.backgroundColor='" & System.Drawing.ColorTranslator.ToHtml(item_mouse_over_color) & "'")
             ' The selected text comes from row data, so it is escaped before it is placed in the
             ' script string.
-            e.Item.Attributes.Add("onmousemove", "setData('" & Me.ClientID & "_" & Me.txtData.ClientID & "','" & JsStringContent(CType(e.Item.FindControl("lkSelect"), LinkButton).Text) & "')")
+            e.Item.Attributes.Add("onmousemove", "setData('" & Me.txtData.ClientID & "','" & JsStringContent(CType(e.Item.FindControl("lkSelect"), LinkButton).Text) & "')")
             ' Restores the row's bgColor attribute after the hover color.
             e.Item.Attributes.Add("onmouseout", "this.style.backgroundColor=this.bgColor")
             e.Item.Style("cursor") = "hand"
