@@ -42,7 +42,11 @@ namespace JalvaRio.Tests
       HttpWebResponse response = (HttpWebResponse)error.Response;
       Assert.Equal(HttpStatusCode.InternalServerError, response.StatusCode);
       using (StreamReader reader = new StreamReader(response.GetResponseStream()))
-        Assert.Contains("NewsScroller_parse_error", reader.ReadToEnd());
+      {
+        string body = reader.ReadToEnd();
+        Assert.Contains("System.Web.HttpException", body);
+        Assert.Contains("NewsScroller_parse_error", body);
+      }
     }
 
     [Fact]
