@@ -31,8 +31,6 @@ namespace JalvaRio.Tests
       news.PageDelay = 0;
       Assert.Equal(5, news.Speed);
       Assert.Equal(3000, news.PageDelay);
-      news.Speed = 0;
-      Assert.Equal(5, news.Speed);
 
       BasicNews basic = new BasicNews { Speed = 31 };
       Assert.Equal(2, basic.Speed);

@@ -11,8 +11,8 @@ namespace SqlServerStandIn
 {
   public class TdsSession
   {
-    private const byte SqlBatch = 0x01, Rpc = 0x03, Reply = 0x04, Attention = 0x06, Login7 = 0x10, PreLogin = 0x12;
-    private const ushort DoneMore = 0x01, DoneError = 0x02, DoneCount = 0x10, DoneAttention = 0x20;
+    private const byte SqlBatch = 0x01, Rpc = 0x03, Reply = 0x04, Login7 = 0x10, PreLogin = 0x12;
+    private const ushort DoneMore = 0x01, DoneError = 0x02, DoneCount = 0x10;
     private const ushort SelectCommand = 0xC1;
     // LCID 0x0409 with case, accent-kana-width insensitivity, sort id 52: SQL_Latin1_General_CP1_CI_AS.
     private static readonly byte[] Collation = { 0x09, 0x04, 0xD0, 0x00, 0x34 };
@@ -88,9 +88,6 @@ namespace SqlServerStandIn
             parameters[parameter] = ReadValue(r);
           }
           RunAndWrite(w, true, results => engine.RunProcedure(name, parameters, results));
-          break;
-        case Attention:
-          WriteDone(w, 0xFD, DoneAttention, 0, 0);
           break;
         default:
           return;
