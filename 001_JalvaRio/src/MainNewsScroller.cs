@@ -224,10 +224,10 @@ namespace JalvaRio
     #region Overriden Methods
     /// <summary>
     /// The client-side names depend on UniqueID, so they are built here before rendering.
-    /// OnPreRender in the base class is not called.
     /// </summary>
     protected override void OnPreRender(EventArgs e)
     {
+      base.OnPreRender(e);
       this.BuildInstanceVariable();
     }
     #endregion
@@ -375,9 +375,9 @@ namespace JalvaRio
     {
       // Retrieve News Messages from XML file
       strNewsMsg = new ArrayList();
-      // MapPathSecure is run on NewsFile as given. When the file cannot be opened, LoadFile
+      // MapPathSecure is run on NewsFile when one is set. When the file cannot be opened, LoadFile
       // returns the strNoFile message as the only news item and does not throw.
-      string newsFilePath = this.MapPathSecure(this.NewsFile);
+      string newsFilePath = (this.NewsFile.Length > 0) ? this.MapPathSecure(this.NewsFile) : this.NewsFile;
       strNewsMsg = LoadFile(newsFilePath);
 
       // Retrieve Layout/Style Setup
@@ -585,10 +585,8 @@ namespace JalvaRio
       }
       set
       {
+        // The message is stored as given; ParseText is applied when the script is built.
         string parseVal = value;
-        // The message is stored after ParseText, so each set adds escaping and "<br>" on top of
-        // what is already there.
-        parseVal = ParseText(parseVal, true);
         ViewState["NewsMsg"] = parseVal;
       }
     }
@@ -636,11 +634,11 @@ namespace JalvaRio
 			// scrolls up by the speed variable every 25 ms.
 			strBldr.AppendFormat("document.getElementById(\"{0}\").style.top=\"{1}\";\n", strNewsPage, Height.ToString());
 			strBldr.AppendFormat("document.getElementById(\"{0}\").innerHTML=\"{1}\";\n", 
-				strNewsPage, this.NewsMessage);
+				strNewsPage, ParseText(this.NewsMessage, true));
 			strBldr.Append(strScrollName + ";\n");
 			strBldr.AppendFormat("function {0}\n", strScrollName);
 			strBldr.Append("{\n");
-			strBldr.AppendFormat("document.getElementById(\"{0}\").style.top=parseInt(document.getElementById(\"{0}\").style.top)-parseInt({1});\n",
+			strBldr.AppendFormat("document.getElementById(\"{0}\").style.top=parseInt(document.getElementById(\"{0}\").style.top)-parseInt({1})+\"px\";\n",
 				strNewsPage, strSpeed);
 			// When the message's bottom goes above the frame, it is moved back below the frame and
 			// starts scrolling again.

@@ -56,6 +56,12 @@ namespace JalvaRio.Tests
       Assert.Contains("onmouseover=\"spd_basicNews=0\" onmouseout=\"spd_basicNews=1\"", html);
       Assert.Contains("innerHTML=\"First line of the message.<br>Second line of the message.<br>\";", html);
       Assert.Contains("su_basicNews();", html);
+      // The top keeps its unit, so the message scrolls in standards mode too.
+      Assert.Contains("-parseInt(spd_basicNews)+\"px\";", html);
+
+      BasicNews basic = new BasicNews { NewsMessage = "say \"hi\"" };
+      basic.NewsMessage = basic.NewsMessage;
+      Assert.Equal("say \"hi\"", basic.NewsMessage);
     }
 
     [Fact]
