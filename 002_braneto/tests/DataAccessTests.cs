@@ -81,6 +81,14 @@ namespace braneto.Tests
 
       Assert.Equal(2, generics.ExecuteScalar(Collection(Procedure("FindPeople", "@FromId", "Int", "2"))));
       Assert.Null(new Generics(server.ConnectionString).ExecuteScalar(Collection(Procedure("NoSuchProcedure"))));
+      Assert.Null(generics.ExecuteScalar(Collection(Procedure("FindPeople", "@FromId", "Int", "2"), Procedure("NoSuchProcedure"))));
+
+      // With one pooled connection, a scalar call must give it back for the next caller.
+      string onePooled = server.ConnectionString + ";Max Pool Size=1;Connect Timeout=3";
+      var scalar = new Generics(onePooled);
+      Assert.Equal(2, scalar.ExecuteScalar(Collection(Procedure("FindPeople", "@FromId", "Int", "2"))));
+      Assert.Equal(2L, new QueryGenerics.QueryGenerics(onePooled).ExecuteScalar("SELECT COUNT(*) FROM People"));
+      System.GC.KeepAlive(scalar);
     }
 
     [Fact]

@@ -13,13 +13,12 @@ namespace braneto.ErrorHandlerHelper
 
         public ErrorLog()
         {
-            // The timestamp is fixed when the object is created, so every line written by one
-            // instance carries the same time.
-            sLogFormat = DateTime.Now.ToShortDateString().ToString() + " " + DateTime.Now.ToLongTimeString().ToString() + " ==> ";
         }
 
         public void LogWriter(string sPathName, string sErrMsg)
         {
+            // Each line carries the time it is written.
+            sLogFormat = DateTime.Now.ToShortDateString().ToString() + " " + DateTime.Now.ToLongTimeString().ToString() + " ==> ";
             // Passing true appends to the file, creating it if absent.
             StreamWriter sw = new StreamWriter(sPathName, true);
             sw.WriteLine(sLogFormat + sErrMsg);

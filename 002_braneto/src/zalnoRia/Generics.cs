@@ -31,8 +31,8 @@ namespace braneto.zalnoRia
                     SqlCommand command = new SqlCommand();
                     int index = 0;
 
-                    // A procedure that throws leaves the connection open, so a later call finds it
-                    // open and reuses it rather than opening it twice.
+                    // The connection is closed after each procedure and on failure, so each one
+                    // opens it again.
                     if (Connection.State != ConnectionState.Open)
                         Connection.Open();
 
@@ -63,6 +63,7 @@ namespace braneto.zalnoRia
             }
             catch (Exception ex)
             {
+                Connection.Close();
                 return false;
             }
         }
@@ -106,6 +107,7 @@ namespace braneto.zalnoRia
             {
                 // On failure this returns whatever DataSet was last built, which may be partly
                 // filled or null if no procedure ran.
+                Connection.Close();
                 return dataSet;
             }
         }
@@ -135,15 +137,15 @@ namespace braneto.zalnoRia
                         command.Parameters[index].Value = pData.pValue;
                         index++;
                     }
-                    // The connection is not closed here, so it stays open after this method
-                    // returns.
                     ret = command.ExecuteScalar();
+                    Connection.Close();
                 }
                 return ret;
             }
             catch (Exception ex)
             {
-                return ret;
+                Connection.Close();
+                return null;
             }
         }
     }
