@@ -294,13 +294,13 @@ Public Property TextBoxCSS() As String
             div_css.Append("BORDER-LEFT: black 1px solid;")
             Dim overflow_x As String
             If ViewState("HorizontalScrolling") Is Nothing Or Not ViewState("HorizontalScrolling") Then
-                overflow_x = "none"
+                overflow_x = "hidden"
             Else
                 overflow_x = "auto"
             End If
             Dim overflow_y
             If ViewState("VerticalScrolling") Is Nothing Or Not ViewState("VerticalScrolling") Then
-                overflow_y = "none"
+                overflow_y = "hidden"
             Else
                 overflow_y = "auto"
             End If
@@ -511,6 +511,14 @@ Public Property TextBoxCSS() As String
     End Sub
 #End Region
 #Region "Render"
+    ''' <summary>
+    ''' The table that RenderContents writes is the control's only tag, so its id, class and style
+    ''' are written once.
+    ''' </summary>
+    Public Overrides Sub RenderBeginTag(ByVal writer As HtmlTextWriter)
+    End Sub
+    Public Overrides Sub RenderEndTag(ByVal writer As HtmlTextWriter)
+    End Sub
     ''' <summary>
     ''' This renders a two-row table: the first row holds the text box, the button and the optional
     ''' validator, and the second holds the hidden list div with the grid.
