@@ -36,7 +36,8 @@ namespace JalvaRio.Tests
       for (int i = 0; i < 120; i++)
       {
         try { Get("Default.aspx"); return; }
-        catch (WebException ex) when (ex.Response != null) { return; }
+        // nginx answers 502 until fastcgi-mono-server4 listens.
+        catch (WebException ex) when (ex.Response != null && ((HttpWebResponse)ex.Response).StatusCode != HttpStatusCode.BadGateway) { return; }
         catch (WebException) { Thread.Sleep(500); }
       }
       throw new TimeoutException("the site did not start");

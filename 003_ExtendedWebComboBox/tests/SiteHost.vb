@@ -37,9 +37,10 @@ Public Class SiteHost
             Try
                 [Get]("Default.aspx")
                 Return
-            Catch ex As WebException When ex.Response IsNot Nothing
+            ' nginx answers 502 until fastcgi-mono-server4 listens.
+            Catch ex As WebException When ex.Response IsNot Nothing AndAlso CType(ex.Response, HttpWebResponse).StatusCode <> HttpStatusCode.BadGateway
                 Return
-            Catch ex As WebException When ex.Response Is Nothing
+            Catch ex As WebException
                 Threading.Thread.Sleep(500)
             End Try
         Next
