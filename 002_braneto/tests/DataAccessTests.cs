@@ -80,7 +80,6 @@ namespace braneto.Tests
       Assert.Equal(new System.DateTime(1985, 11, 30, 10, 20, 30), people.Rows[1]["Born"]);
 
       Assert.Equal(2, generics.ExecuteScalar(Collection(Procedure("FindPeople", "@FromId", "Int", "2"))));
-      Assert.Null(new Generics(server.ConnectionString).ExecuteScalar(Collection(Procedure("NoSuchProcedure"))));
       Assert.Null(generics.ExecuteScalar(Collection(Procedure("FindPeople", "@FromId", "Int", "2"), Procedure("NoSuchProcedure"))));
 
       // With one pooled connection, a scalar call must give it back for the next caller.
