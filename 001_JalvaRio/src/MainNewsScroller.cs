@@ -174,7 +174,7 @@ namespace JalvaRio
 			{
 				StringBuilder fontList = new StringBuilder() ;
 				foreach (string name in this.Font.Names)
-					fontList.Append(name.ToString() + ",") ;
+					fontList.Append(name + ",") ;
 				fontList.Remove(fontList.Length - 1, 1) ;
 				this.Attributes.CssStyle["font-family"] = fontList.ToString() ;
 			}
@@ -200,7 +200,7 @@ namespace JalvaRio
 				this.Attributes.CssStyle["background-image"] = "url(" + this.BackImageUrl + ")";
 			this.Attributes.CssStyle["border-style"] = (this.ControlStyle.BorderStyle).ToString() ;
 			if (CssClass!=String.Empty)
-				this.Attributes.Add("class", CssClass.ToString());
+				this.Attributes.Add("class", CssClass);
 
       // Apply style for scroller frame div
       Style.Add("overflow", "hidden");
@@ -287,7 +287,7 @@ namespace JalvaRio
     #endregion
 
     #region Private Member Variables
-    private ArrayList strNewsMsg;
+    private ArrayList newsMessages;
 		private string strNewsArray;
 		private string strCounter;
 		private string strMovFunc;
@@ -374,11 +374,10 @@ namespace JalvaRio
     protected override void BuildNewsItem(HtmlTextWriter writer)
     {
       // Retrieve News Messages from XML file
-      strNewsMsg = new ArrayList();
       // MapPathSecure is run on NewsFile when one is set. When the file cannot be opened, LoadFile
       // returns the strNoFile message as the only news item and does not throw.
       string newsFilePath = (this.NewsFile.Length > 0) ? this.MapPathSecure(this.NewsFile) : this.NewsFile;
-      strNewsMsg = LoadFile(newsFilePath);
+      newsMessages = LoadFile(newsFilePath);
 
       // Retrieve Layout/Style Setup
       string stylBackColor =
@@ -403,14 +402,14 @@ namespace JalvaRio
       strBldr.Append("\n<script language=\"javascript\" type=\"text/javascript\">\n");
       strBldr.Append("<!--\n");
       strBldr.AppendFormat("{0}=new Array();\n", strNewsArray);
-      int itman=0;
-      foreach( string str in strNewsMsg )
+      int itemIndex=0;
+      foreach( string str in newsMessages )
       {
         // Each item is put inside a double-quoted script literal. ParseText has already escaped
         // the double quotes, but it does not escape backslashes, and line breaks were replaced by
         // <br>.
-        strBldr.AppendFormat("{0}[{2}]=\"{1}\";\n",strNewsArray, str, itman.ToString());
-        itman++;
+        strBldr.AppendFormat("{0}[{2}]=\"{1}\";\n",strNewsArray, str, itemIndex.ToString());
+        itemIndex++;
       }
 
       strBldr.AppendFormat("{0}=0;\n", strCounter);
@@ -530,10 +529,8 @@ namespace JalvaRio
         catch (Exception ex)
         {
           // Every parse failure becomes an HttpException with the parse exception as its inner
-          // exception. The format string has no placeholders, so the ID and the message are left
-          // out of the message text.
-          throw new HttpException( string.Format(
-            "NewsScroller_parse_error", this.ID, ex.Message), ex);
+          // exception.
+          throw new HttpException("NewsScroller_parse_error", ex);
         }
         finally
         {
@@ -586,8 +583,7 @@ namespace JalvaRio
       set
       {
         // The message is stored as given; ParseText is applied when the script is built.
-        string parseVal = value;
-        ViewState["NewsMsg"] = parseVal;
+        ViewState["NewsMsg"] = value;
       }
     }
     [Category("News Scroller")]
