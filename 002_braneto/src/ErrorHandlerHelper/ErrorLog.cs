@@ -8,9 +8,6 @@ namespace braneto.ErrorHandlerHelper
     /// </summary>
     public class ErrorLog
     {
-        string sLogFormat;
-        string sErrorTime;
-
         public ErrorLog()
         {
         }
@@ -18,7 +15,7 @@ namespace braneto.ErrorHandlerHelper
         public void LogWriter(string sPathName, string sErrMsg)
         {
             // Each line carries the time it is written.
-            sLogFormat = DateTime.Now.ToShortDateString().ToString() + " " + DateTime.Now.ToLongTimeString().ToString() + " ==> ";
+            string sLogFormat = DateTime.Now.ToShortDateString() + " " + DateTime.Now.ToLongTimeString() + " ==> ";
             // Passing true appends to the file, creating it if absent.
             StreamWriter sw = new StreamWriter(sPathName, true);
             sw.WriteLine(sLogFormat + sErrMsg);

@@ -15,8 +15,6 @@ namespace braneto.QueryGenerics
         SqlDataAdapter sqlDataAdapter;
         DataSet dataSet;
 
-        string connectionString = string.Empty;
-
         public QueryGenerics(string connectionString)
         {
             connection = new SqlConnection(connectionString);

@@ -14,8 +14,6 @@ namespace braneto.zalnoRia
         SqlDataAdapter sqlDataAdapter;
         DataSet dataSet;
 
-        string connectionString = string.Empty;
-
         public Generics(string connectionString)
         {
             Connection = new SqlConnection(connectionString);
@@ -61,7 +59,7 @@ namespace braneto.zalnoRia
                 else
                     return false;
             }
-            catch (Exception ex)
+            catch (Exception)
             {
                 Connection.Close();
                 return false;
@@ -103,7 +101,7 @@ namespace braneto.zalnoRia
                 }
                 return dataSet;
             }
-            catch (Exception ex)
+            catch (Exception)
             {
                 // On failure this returns whatever DataSet was last built, which may be partly
                 // filled or null if no procedure ran.
@@ -142,7 +140,7 @@ namespace braneto.zalnoRia
                 }
                 return ret;
             }
-            catch (Exception ex)
+            catch (Exception)
             {
                 Connection.Close();
                 return null;
