@@ -298,7 +298,7 @@ Public Property TextBoxCSS() As String
             Else
                 overflow_x = "auto"
             End If
-            Dim overflow_y
+            Dim overflow_y As String
             If ViewState("VerticalScrolling") Is Nothing Or Not ViewState("VerticalScrolling") Then
                 overflow_y = "hidden"
             Else
@@ -342,13 +342,12 @@ Public Property TextBoxCSS() As String
     End Sub
 #Region "Create Child Controls"
     Protected Overloads Overrides Sub CreateChildControls()
-        Dim iterator As IEnumerator
-        Dim i As Integer
+        Dim keyColumnCount As Integer
         ' This starts at -1 and goes up once per column until the key column is reached, which
         ' leaves the zero-based index of the key column. For Name, Id (key), City it ends at 1.
         ' With no key column it ends at the last column's index. The value is passed to
         ' showIntellisense.
-        Dim lbKeyToShow As Integer = -1
+        Dim keyColumnIndex As Integer = -1
         Dim KeyFound As Boolean = False
         Dim list As Object = DataSource
         Controls.Clear()
@@ -435,24 +434,21 @@ Public Property TextBoxCSS() As String
             If Not (TypeOf (list) Is IListSource) Then
                 Throw New Exception("Only DataSet and DataTable are the allowed for data source property")
             End If
-            ' The rows of the data source are exposed through IListSource.GetList.
-            iterator = CType(CType(list, IListSource).GetList, System.Collections.IEnumerable).GetEnumerator
-            Dim iterator2 As IEnumerator = Columns.GetEnumerator
+            Dim columnIterator As IEnumerator = Columns.GetEnumerator
 
-            While iterator2.MoveNext
-                ' i counts the key columns added so far.
-                If (i > 0 AndAlso CType(iterator2.Current, Column).KeyColumn) Then
+            While columnIterator.MoveNext
+                If (keyColumnCount > 0 AndAlso CType(columnIterator.Current, Column).KeyColumn) Then
                     Throw New Exception("Only one key column is allowed")
                 Else
                     If Not (KeyFound) Then
-                        lbKeyToShow = lbKeyToShow + 1
+                        keyColumnIndex = keyColumnIndex + 1
                     End If
-                    Dim c As Column = CType(iterator2.Current, Column)
+                    Dim c As Column = CType(columnIterator.Current, Column)
                     Dim template As TemplateColumn
                     If Not c.KeyColumn Then
-                        Dim data_field As String = "lk" & c.DataField
+                        Dim link_id As String = "lk" & c.DataField
                         template = New TemplateColumn()
-                        template.ItemTemplate = New SearchGridTemplateColumn(ListItemType.Item, c.DataField, data_field)
+                        template.ItemTemplate = New SearchGridTemplateColumn(ListItemType.Item, c.DataField, link_id)
                         template.HeaderText = c.HeaderText
                         ' An empty Unit gives an empty string, so a width is applied only when the
                         ' column sets one.
@@ -468,7 +464,7 @@ Public Property TextBoxCSS() As String
                             template.HeaderStyle.Width = c.ColumnWidth
                         End If
                         dgSearch.Columns.Add(template)
-                        i = i + 1
+                        keyColumnCount = keyColumnCount + 1
                         KeyFound = True
                     End If
                 End If
@@ -492,20 +488,17 @@ Public Property TextBoxCSS() As String
         End If
 
         Controls.Add(dgSearch)
-        ' This must equal DivId, the id the render code writes on the list div, because the client
-        ' scripts find the list by it.
-        Dim id As String = "div" & Me.ClientID
         Dim hidden_ctrlIds As String
         ' When no controls to hide are set, hidden_ctrlIds stays Nothing. It is then written into
         ' the script as an empty string.
         If Not ctrlsToHide Is Nothing Then
             hidden_ctrlIds = GetCtrlsToHideIds()
         End If
-        CType(btnDownArrow, HtmlControl).Attributes("onclick") = String.Format("onDownArrowBtnClick('{0}','{1}');", id, hidden_ctrlIds)
-        txtData.Attributes("onkeyup") = "showIntellisense('" & id & "','" & txtData.ClientID & "','" & Me.dgSearch.ClientID & "','" & hidden_ctrlIds & "'," & lbKeyToShow & ")"
+        btnDownArrow.Attributes("onclick") = String.Format("onDownArrowBtnClick('{0}','{1}');", DivId, hidden_ctrlIds)
+        txtData.Attributes("onkeyup") = "showIntellisense('" & DivId & "','" & txtData.ClientID & "','" & Me.dgSearch.ClientID & "','" & hidden_ctrlIds & "'," & keyColumnIndex & ")"
 
         ' Leaving the text box hides the list div.
-        txtData.Attributes("onblur") = "document.getElementById('" & id & "').style.display='none'"
+        txtData.Attributes("onblur") = "document.getElementById('" & DivId & "').style.display='none'"
 
 
     End Sub
@@ -592,21 +585,10 @@ Public Property TextBoxCSS() As String
             ' Restores the row's bgColor attribute after the hover color.
             e.Item.Attributes.Add("onmouseout", "this.style.backgroundColor=this.bgColor")
             e.Item.Style("cursor") = "hand"
-            Dim auto_postback As Boolean
-            If ViewState("AutoPostBack") Is Nothing Then
-                auto_postback = False
-            Else
-                If ViewState("AutoPostBack") = False Then
-                    auto_postback = False
-                Else
-                    auto_postback = True
-                End If
-
-            End If
             ' With AutoPostBack off or unset, a row click only runs onLostFocus and returns its
             ' result to the browser. With it on, no onclick is added and the click goes to the
             ' server as an ItemCommand.
-            If Not auto_postback Then
+            If Not AutoPostBack Then
                 e.Item.Attributes("onclick") = "return onLostFocus('" & DivId & "','" & GetCtrlsToHideIds() & "')"
             End If
         End If
@@ -628,11 +610,11 @@ Public Property TextBoxCSS() As String
         Dim grid_cell_count As Integer = dgSearch.Columns.Count
         Dim i As Integer
         For i = 0 To grid_cell_count - 1
-            SelectedRecord.Add(CType(CType(e.Item, TableRow).Cells(i).Controls(0), LinkButton).Text)
+            SelectedRecord.Add(CType(e.Item.Cells(i).Controls(0), LinkButton).Text)
         Next
 
         'Raising the row selected event
-        RaiseEvent RowSelectionChanged(CType(e.Item.FindControl("lkSelect"), LinkButton), New SelectedRowEventArgs(SelectedRecord))
+        RaiseEvent RowSelectionChanged(lkSelect, New SelectedRowEventArgs(SelectedRecord))
     End Sub
 
     Private Shared Function JsStringContent(ByVal value As String) As String
